@@ -17,7 +17,7 @@ Module Module1
 
     Sub Main()
         Try
-            Dim LogWriter As System.IO.TextWriter = New System.IO.StreamWriter("c:\LLPMWElog.txt")
+            Dim LogWriter As System.IO.TextWriter = New System.IO.StreamWriter(System.AppDomain.CurrentDomain.BaseDirectory & "LLPMWElog.txt")
             LogWriter.Close()
 
             Using reader As System.Xml.XmlReader = System.Xml.XmlReader.Create(System.AppDomain.CurrentDomain.BaseDirectory & "machines.xml")
