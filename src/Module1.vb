@@ -118,6 +118,7 @@ Module Module1
 
             Catch
                 OutputErr("Main - Export Mode is 'FTP' Error: " & Err.GetException.Message)
+                If Not IsNothing(oFTP) Then oFTP.Dispose()
             End Try
         End If
 

@@ -1,4 +1,5 @@
 Public Class cFTP
+    Implements System.IDisposable
     Private mClient As System.Net.Sockets.TcpClient
     Private mReader As System.IO.StreamReader
     Private mWriter As System.IO.StreamWriter
@@ -40,6 +41,11 @@ Public Class cFTP
 
     Public Sub Close()
         Command("QUIT", "2*")
+        mClient.Close()
+    End Sub
+
+    Public Sub Dispose() Implements System.IDisposable.Dispose
+        '------release the connection when a step has thrown before Close--------
         mClient.Close()
     End Sub
 
